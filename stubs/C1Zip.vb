@@ -6,7 +6,6 @@ Imports System.IO.Compression
 Namespace C1.C1Zip
 
     Public Class C1ZipFile
-        Private m_stream As FileStream
         Private m_archive As ZipArchive
 
         Public ReadOnly Property Entries As C1ZipEntryCollection
@@ -30,19 +29,16 @@ Namespace C1.C1Zip
         Private Sub OpenStream(ByVal stream As FileStream, ByVal mode As ZipArchiveMode)
             Try
                 m_archive = New ZipArchive(stream, mode)
-                m_stream = stream
             Catch
                 stream.Dispose()
                 Throw
             End Try
         End Sub
 
-        ''' <summary>Writes and releases the open archive; does nothing when none is open.</summary>
+        ''' <summary>Writes and releases the open archive and its file; does nothing when none is open.</summary>
         Public Sub Close()
             If m_archive IsNot Nothing Then m_archive.Dispose()
-            If m_stream IsNot Nothing Then m_stream.Dispose()
             m_archive = Nothing
-            m_stream = Nothing
         End Sub
     End Class
 
