@@ -103,7 +103,9 @@ Public Class DatabaseHelper
 
       Try
         soilMateBackupDetailXML = New XmlSerializer(GetType(BackupDetail))
-        backupDetailResult = CType(soilMateBackupDetailXML.Deserialize(soilMateBackupStream.OpenReader), BackupDetail)
+        Using reader As Stream = soilMateBackupStream.OpenReader
+          backupDetailResult = CType(soilMateBackupDetailXML.Deserialize(reader), BackupDetail)
+        End Using
 
       Catch exp As System.Exception
 
@@ -180,6 +182,10 @@ Public Class DatabaseHelper
           C1ZipFile.Close()
 
         Catch exp As System.Exception
+          Try
+            C1ZipFile.Close()
+          Catch
+          End Try
           MessageBox.Show(owner, "Unable to extract SoilMate backup file from backup." & ControlChars.CrLf & "Error: " & exp.Message, "Fernhill SoilMate", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
           Return False
         End Try
@@ -263,6 +269,7 @@ Public Class DatabaseHelper
         End Try
 
       Case 1
+        Dim smoServer As Server = Nothing
         Try
           C1ZipFile.Open(BackupFileName)
           C1ZipFile.Entries.Extract("SoilMate.mdf", DatabaseFile)
@@ -271,7 +278,6 @@ Public Class DatabaseHelper
           ' beforehand.
           DeleteFile(DatabaseLogFile)
 
-          Dim smoServer As Server = Nothing
           Dim servCon As New ServerConnection
           servCon.LoginSecure = False
           servCon.Login = "sa"
@@ -294,8 +300,16 @@ Public Class DatabaseHelper
 
           Return True
         Catch exp As System.Exception
+          Try
+            C1ZipFile.Close()
+          Catch
+          End Try
           MessageBox.Show(owner, "Unable to extract SoilMate backup file from backup." & vbNewLine & "Error: " & exp.Message, "Fernhill SoilMate", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
           Return False
+        Finally
+          If smoServer Is Nothing = False AndAlso smoServer.ConnectionContext.IsOpen Then
+            smoServer.ConnectionContext.Disconnect()
+          End If
         End Try
       Case Else
         Return False

@@ -43,13 +43,13 @@ Public Class frmBackupName
         ' the check in cmdOK_Click.
         txtBackupName.Text = "SoilMate backup on " & Format(Now, "d MMMM yyyy HH mm ss")
 
-        ' Get invalid path characters 
+        ' Get invalid file name characters
         ' Add in the possible path characters
         m_invalidChars = Path.AltDirectorySeparatorChar & _
                          Path.DirectorySeparatorChar & _
                          Path.PathSeparator & _
                          Path.VolumeSeparatorChar
-        For Each anInvalidChar In Path.GetInvalidPathChars()
+        For Each anInvalidChar In Path.GetInvalidFileNameChars()
             m_invalidChars &= anInvalidChar
         Next
 

@@ -116,6 +116,10 @@ Partial Class frmMain
         If MsgBox("Are you sure you wish to delete SoilMate backup '" & backupDetail.description & "'?", MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2 + MsgBoxStyle.Question) <> MsgBoxResult.Yes Then Exit Sub
 
         deleteFile(backupDetail.filename)
+        If File.Exists(backupDetail.filename) Then
+            MsgBox("Unable to delete SoilMate backup '" & backupDetail.description & "'", MsgBoxStyle.Exclamation)
+            Exit Sub
+        End If
 
         ' Only the list row is removed. m_backupDetailCollection keeps the entry until the next
         ' loadBackupDetail rebuilds it.
@@ -208,7 +212,7 @@ Partial Class frmMain
         If Not connected Then
             MsgBox("Error connecting to SoilMate database." & ControlChars.NewLine & _
                    "Error: " & msg & ControlChars.NewLine & _
-                   m_server & ", " & m_user & ", " & m_password)
+                   m_server & ", " & m_user)
             ' On failure the server object is closed and set to Nothing, so a non-Nothing
             ' m_dmoSQLServer always means a connection was made.
             If Not m_dmoSQLServer Is Nothing Then
@@ -375,6 +379,11 @@ Partial Class frmMain
 
             MessageBox.Show("SoilMate database backup succeeded.", "Fieldstone SoilMate", MessageBoxButtons.OK, MessageBoxIcon.Information)
         Catch ex As Exception
+            ' Releases the archive when an entry could not be added.
+            Try
+                m_c1ZipFile.Close()
+            Catch
+            End Try
             MessageBox.Show("Unhandled Backup Error - " & ex.ToString, "Fieldstone SoilMate", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
