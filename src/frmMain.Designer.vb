@@ -19,12 +19,12 @@ Partial Class frmMain
     Friend WithEvents BackupDateTime As System.Windows.Forms.ColumnHeader
     Friend WithEvents cmdBackup As System.Windows.Forms.Button
     Friend WithEvents cmdRestore As System.Windows.Forms.Button
-    Friend WithEvents cmdDeteleBackup As System.Windows.Forms.Button
+    Friend WithEvents cmdDeleteBackup As System.Windows.Forms.Button
     Friend WithEvents pbrBackupRestore As System.Windows.Forms.ProgressBar
     Friend WithEvents cmdBackupLocation As System.Windows.Forms.Button
     Friend WithEvents lblVersion As System.Windows.Forms.Label
     Friend WithEvents cmdRefresh As System.Windows.Forms.Button
-    Friend WithEvents Button1 As System.Windows.Forms.Button
+    Friend WithEvents cmdClose As System.Windows.Forms.Button
     Friend WithEvents lblBackupLocation As System.Windows.Forms.Label
     'NOTE: The following procedure is required by the Windows Form Designer
     'It can be modified using the Windows Form Designer.  
@@ -36,13 +36,13 @@ Partial Class frmMain
         Me.BackupDateTime = New System.Windows.Forms.ColumnHeader
         Me.cmdBackup = New System.Windows.Forms.Button
         Me.cmdRestore = New System.Windows.Forms.Button
-        Me.cmdDeteleBackup = New System.Windows.Forms.Button
+        Me.cmdDeleteBackup = New System.Windows.Forms.Button
         Me.pbrBackupRestore = New System.Windows.Forms.ProgressBar
         Me.cmdBackupLocation = New System.Windows.Forms.Button
         Me.lblVersion = New System.Windows.Forms.Label
         Me.cmdRefresh = New System.Windows.Forms.Button
         Me.lblBackupLocation = New System.Windows.Forms.Label
-        Me.Button1 = New System.Windows.Forms.Button
+        Me.cmdClose = New System.Windows.Forms.Button
         Me.SuspendLayout()
         '
         'lvwBackup
@@ -90,15 +90,15 @@ Partial Class frmMain
         Me.cmdRestore.TabIndex = 2
         Me.cmdRestore.Text = "Restore"
         '
-        'cmdDeteleBackup
+        'cmdDeleteBackup
         '
-        Me.cmdDeteleBackup.Anchor = CType((System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Left), System.Windows.Forms.AnchorStyles)
-        Me.cmdDeteleBackup.FlatStyle = System.Windows.Forms.FlatStyle.System
-        Me.cmdDeteleBackup.Location = New System.Drawing.Point(8, 322)
-        Me.cmdDeteleBackup.Name = "cmdDeteleBackup"
-        Me.cmdDeteleBackup.Size = New System.Drawing.Size(100, 23)
-        Me.cmdDeteleBackup.TabIndex = 3
-        Me.cmdDeteleBackup.Text = "Delete Backup"
+        Me.cmdDeleteBackup.Anchor = CType((System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Left), System.Windows.Forms.AnchorStyles)
+        Me.cmdDeleteBackup.FlatStyle = System.Windows.Forms.FlatStyle.System
+        Me.cmdDeleteBackup.Location = New System.Drawing.Point(8, 322)
+        Me.cmdDeleteBackup.Name = "cmdDeleteBackup"
+        Me.cmdDeleteBackup.Size = New System.Drawing.Size(100, 23)
+        Me.cmdDeleteBackup.TabIndex = 3
+        Me.cmdDeleteBackup.Text = "Delete Backup"
         '
         'pbrBackupRestore
         '
@@ -152,27 +152,27 @@ Partial Class frmMain
         Me.lblBackupLocation.Text = "Backup Location:"
         Me.lblBackupLocation.TextAlign = System.Drawing.ContentAlignment.BottomLeft
         '
-        'Button1
+        'cmdClose
         '
-        Me.Button1.Location = New System.Drawing.Point(346, 320)
-        Me.Button1.Name = "Button1"
-        Me.Button1.Size = New System.Drawing.Size(105, 25)
-        Me.Button1.TabIndex = 11
-        Me.Button1.Text = "OK"
-        Me.Button1.UseVisualStyleBackColor = True
-        Me.Button1.Visible = False
+        Me.cmdClose.Location = New System.Drawing.Point(346, 320)
+        Me.cmdClose.Name = "cmdClose"
+        Me.cmdClose.Size = New System.Drawing.Size(105, 25)
+        Me.cmdClose.TabIndex = 11
+        Me.cmdClose.Text = "OK"
+        Me.cmdClose.UseVisualStyleBackColor = True
+        Me.cmdClose.Visible = False
         '
         'frmMain
         '
         Me.AutoScaleBaseSize = New System.Drawing.Size(5, 13)
         Me.ClientSize = New System.Drawing.Size(689, 376)
-        Me.Controls.Add(Me.Button1)
+        Me.Controls.Add(Me.cmdClose)
         Me.Controls.Add(Me.lblBackupLocation)
         Me.Controls.Add(Me.cmdRefresh)
         Me.Controls.Add(Me.lblVersion)
         Me.Controls.Add(Me.cmdBackupLocation)
         Me.Controls.Add(Me.pbrBackupRestore)
-        Me.Controls.Add(Me.cmdDeteleBackup)
+        Me.Controls.Add(Me.cmdDeleteBackup)
         Me.Controls.Add(Me.cmdRestore)
         Me.Controls.Add(Me.cmdBackup)
         Me.Controls.Add(Me.lvwBackup)

@@ -105,7 +105,7 @@ Partial Class frmMain
 
     End Sub
 
-    Private Sub cmdDeteleBackup_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdDeteleBackup.Click
+    Private Sub cmdDeleteBackup_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdDeleteBackup.Click
         If lvwBackup.SelectedItems.Count = 0 Then
             MsgBox("Select backup to restore", MsgBoxStyle.Information)
             Exit Sub
@@ -473,7 +473,7 @@ Partial Class frmMain
         loadBackupDetail()
     End Sub
 
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+    Private Sub cmdClose_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdClose.Click
         Me.Close()
     End Sub
 

@@ -177,7 +177,7 @@ Public Class MainWindowTests
         Dim main As frmMain = OpenMain()
         main.lvwBackup.Items(0).Selected = True
 
-        Dim seen = ClickAnswering(main.cmdDeteleBackup, "Yes")
+        Dim seen = ClickAnswering(main.cmdDeleteBackup, "Yes")
 
         Assert.Equal({"Are you sure you wish to delete SoilMate backup 'old'?"}, seen)
         Assert.False(File.Exists(archive))
@@ -222,7 +222,7 @@ Public Class MainWindowTests
         Dim main As frmMain = OpenMain()
 
         Assert.Equal({"Select backup from list to Restore from"}, ClickAnswering(main.cmdRestore, "OK"))
-        Assert.Equal({"Select backup to restore"}, ClickAnswering(main.cmdDeteleBackup, "OK"))
+        Assert.Equal({"Select backup to restore"}, ClickAnswering(main.cmdDeleteBackup, "OK"))
 
         Assert.True(File.Exists(archive))
         Assert.Equal(New Byte() {1, 2, 3}, File.ReadAllBytes(m_databaseFile))
