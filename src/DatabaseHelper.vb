@@ -73,12 +73,10 @@ Public Class DatabaseHelper
   ''' </summary>
   Public Shared Function GetBackupDetail(ByVal BackupFileName As String) As BackupDetail
 
-    Dim SoilMateBackupOuter As New C1ZipFile
-    Dim databaseBackupFileName As String
-    Dim soilMateBackupDetailStream As FileStream
-    Dim soilMateBackupDetailXML As XmlSerializer
+    Dim backupZipFile As New C1ZipFile
+    Dim backupDetailSerializer As XmlSerializer
     Dim backupDetailResult As BackupDetail
-    Dim soilMateBackupStream As C1ZipEntry
+    Dim backupDetailEntry As C1ZipEntry
 
     Try
 
@@ -87,24 +85,21 @@ Public Class DatabaseHelper
       End If
 
       Try
-        SoilMateBackupOuter.Open(BackupFileName)
+        backupZipFile.Open(BackupFileName)
       Catch
         Return Nothing
       End Try
 
-      databaseBackupFileName = BackupLocation & SoilMateBackupDetail
-      soilMateBackupDetailStream = Nothing
-
-      If Not SoilMateBackupOuter.Entries.Contains(SoilMateBackupDetail) Then
+      If Not backupZipFile.Entries.Contains(SoilMateBackupDetail) Then
         Return Nothing
       End If
 
-      soilMateBackupStream = SoilMateBackupOuter.Entries(SoilMateBackupDetail)
+      backupDetailEntry = backupZipFile.Entries(SoilMateBackupDetail)
 
       Try
-        soilMateBackupDetailXML = New XmlSerializer(GetType(BackupDetail))
-        Using reader As Stream = soilMateBackupStream.OpenReader
-          backupDetailResult = CType(soilMateBackupDetailXML.Deserialize(reader), BackupDetail)
+        backupDetailSerializer = New XmlSerializer(GetType(BackupDetail))
+        Using reader As Stream = backupDetailEntry.OpenReader
+          backupDetailResult = CType(backupDetailSerializer.Deserialize(reader), BackupDetail)
         End Using
 
       Catch exp As System.Exception
@@ -114,7 +109,7 @@ Public Class DatabaseHelper
       Return backupDetailResult
 
     Finally
-      SoilMateBackupOuter.Close()
+      backupZipFile.Close()
     End Try
   End Function
 
