@@ -190,9 +190,6 @@ Public Class DatabaseHelper
         DeleteFile(DatabaseLogFile)
 
         Dim smoServer As Server = Nothing
-        Dim connStr As String = "Data Source=" & Instance08 & ";AttachDbFilename=C:\SoilMate\Database\SoilMate.mdf;Integrated Security=true;Connect Timeout=120;User Instance=False"
-
-        Dim conn = New ServerConnection(connStr)
 
         Try
           Dim servCon As New ServerConnection
@@ -283,8 +280,7 @@ Public Class DatabaseHelper
           smoServer.ConnectionContext.Connect()
 
           Dim files As New System.Collections.Specialized.StringCollection()
-          Dim destinationDBPath As String = DatabaseFile
-          files.Add(destinationDBPath)
+          files.Add(DatabaseFile)
           smoServer.AttachDatabase("SoilMate", files)
 
           smoServer.Databases.Refresh()

@@ -2,7 +2,6 @@
 ' here. It has only what DatabaseHelper.RestoreDatabase calls. The stand-in server keeps the
 ' databases it holds (name and files) for the life of the process and does the file work for real.
 Imports System.Collections.Specialized
-Imports System.Data.Common
 
 Namespace Microsoft.SqlServer.Management.Common
 
@@ -12,15 +11,6 @@ Namespace Microsoft.SqlServer.Management.Common
         Public Property Password As String
         Public Property ServerInstance As String
         Private m_isOpen As Boolean
-
-        Public Sub New()
-        End Sub
-
-        Public Sub New(ByVal connectionString As String)
-            Dim builder As New DbConnectionStringBuilder()
-            builder.ConnectionString = connectionString
-            If builder.ContainsKey("Data Source") Then ServerInstance = CStr(builder("Data Source"))
-        End Sub
 
         Public ReadOnly Property IsOpen As Boolean
             Get
