@@ -322,7 +322,7 @@ Partial Class frmMain
     Private Sub addItem(ByVal _backupDetail As DatabaseHelper.BackupDetail)
         Dim lvwItem As ListViewItem = lvwBackup.Items.Add(_backupDetail.description)
         ' SubItems.Add takes a string, so the date is shown in the current culture's format.
-        lvwItem.SubItems.Add(CDate(_backupDetail.backupDateTime))
+        lvwItem.SubItems.Add(_backupDetail.backupDateTime)
         lvwItem.Tag = _backupDetail
     End Sub
 
@@ -365,7 +365,7 @@ Partial Class frmMain
             'Zip up mdf file and backupDetail text file
             Me.Cursor = Cursors.WaitCursor
             m_c1ZipFile.Create(_backupFullName)
-            m_c1ZipFile.Entries.Add("C:\SoilMate\Database\SoilMate.mdf")
+            m_c1ZipFile.Entries.Add(DatabaseHelper.DatabaseFile)
             ' The entry name must match the name loadBackupDetail extracts, or the new backup will
             ' not show in the list.
             m_c1ZipFile.Entries.Add(ms, SoilMateBackupDetail)
